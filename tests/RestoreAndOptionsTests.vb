@@ -73,9 +73,10 @@ Public Class RestoreAndOptionsTests
             Dim form As Form1 = session.Open()
             form.Restore.SelectedIndex = 2
             form.Button5.PerformClick()
+            Assert.Equal({session.Minecraft & "/"}, session.Opened(1))
             form.Restore.SelectedIndex = 0
             form.Button3.PerformClick()
-            Assert.Equal({session.Minecraft & "/", "http://www.minecraftforum.net/topic/361430-132smp-smart-moving/"}, session.Opened(2))
+            Assert.Equal("http://www.minecraftforum.net/topic/361430-132smp-smart-moving/", session.Opened(2)(1))
         End Using
     End Sub
 
