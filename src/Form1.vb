@@ -61,6 +61,7 @@ Public Class Form1
         If My.Computer.FileSystem.FileExists(jarPath) = False Then
             MsgBox("Minecraft.jar file could not be found! Please run minecraft, log in and then use the installer.")
             Me.Close()
+            Exit Sub
         End If
 
         If Not BackgroundWorker1.IsBusy Then
@@ -135,30 +136,36 @@ Public Class Form1
 
     Public Sub backup()
         SyncLock "runner"
-            MsgBox("Depending on how many world saves you have and how big they are the backup might take a while. Please be Patient!")
-            Dim zipa3 As ICSharpCode.SharpZipLib.Zip.FastZip
-            If Not Directory.Exists("C:\Minecraft_Backup\") Then
-                Directory.CreateDirectory("C:\Minecraft_Backup\")
-            End If
-            Me.Invoke(Sub() Label2.Text = "packing backup files")
+            Try
+                MsgBox("Depending on how many world saves you have and how big they are the backup might take a while. Please be Patient!")
+                Dim zipa3 As ICSharpCode.SharpZipLib.Zip.FastZip
+                If Not Directory.Exists("C:\Minecraft_Backup\") Then
+                    Directory.CreateDirectory("C:\Minecraft_Backup\")
+                End If
+                Me.Invoke(Sub() Label2.Text = "packing backup files")
 
-            Dim formatteddate As String = Format(Now(), "dd-MM-yyyy")
-            Dim formattedtime As String = Format(Now(), "Hmm")
-            Dim formatedname As String
-            formatedname = formatteddate & "@" & formattedtime
+                Dim formatteddate As String = Format(Now(), "dd-MM-yyyy")
+                Dim formattedtime As String = Format(Now(), "Hmm")
+                Dim formatedname As String
+                formatedname = formatteddate & "@" & formattedtime
 
-            Dim backuptitle As String = backupname
-            Me.Invoke(Sub() Label2.Text = "removing tga files")
-            If My.Computer.FileSystem.FileExists(appdata & "\.minecraft\screenshots\*.tga") Then
-                Kill(appdata & "\.minecraft\screenshots\*.tga")
-            End If
+                Dim backuptitle As String = backupname
+                Me.Invoke(Sub() Label2.Text = "removing tga files")
+                If Dir(appdata & "\.minecraft\screenshots\*.tga") <> "" Then
+                    Kill(appdata & "\.minecraft\screenshots\*.tga")
+                End If
 
-            Dim backupfilename As String = ("C:\Minecraft_Backup\" & formatedname & " (" & backuptitle & ").zip")
-            Me.Invoke(Sub() Label2.Text = "compressing backup files")
-            zipa3 = New ICSharpCode.SharpZipLib.Zip.FastZip
-            zipa3.CreateZip(backupfilename, (minecraft1Path), True, "")
-            MsgBox("A backup of your Minecraft has been created." & vbCrLf & vbCrLf & "It can be found by going to C:\Minecraft_Backup")
-            Me.Invoke(Sub() callInstaller())
+                Dim backupfilename As String = ("C:\Minecraft_Backup\" & formatedname & " (" & backuptitle & ").zip")
+                Me.Invoke(Sub() Label2.Text = "compressing backup files")
+                zipa3 = New ICSharpCode.SharpZipLib.Zip.FastZip
+                zipa3.CreateZip(backupfilename, (minecraft1Path), True, "")
+                MsgBox("A backup of your Minecraft has been created." & vbCrLf & vbCrLf & "It can be found by going to C:\Minecraft_Backup")
+                Me.Invoke(Sub() callInstaller())
+            Catch ex As Exception
+                threadwork = False
+                Me.Invoke(Sub() Label2.Visible = False)
+                MsgBox(ex.Message)
+            End Try
         End SyncLock
     End Sub
 
@@ -183,7 +190,7 @@ Public Class Form1
                     _Downloader.DownloadFileWithProgress("https://downloads.example/req/aux3.class", auxpath)
                 End If
 
-                If Not forgetouse = Nothing Then
+                If Not forgeversion = Nothing Then
                     If Not My.Computer.FileSystem.DirectoryExists(forgetouse) Then
                         My.Computer.FileSystem.CreateDirectory(forgetouse)
                     End If
@@ -478,8 +485,10 @@ Public Class Form1
             BackgroundWorker1.ReportProgress(100, versiontext)
             BackgroundWorker1.CancelAsync()
         Catch ex As Exception
-            Timer1.Enabled = False
-            Label4.Text = modIs + " " + mineccraftversion
+            Me.Invoke(Sub()
+                          Timer1.Enabled = False
+                          Label4.Text = modIs + " " + mineccraftversion
+                      End Sub)
             If My.Computer.FileSystem.FileExists(modtemp) Then
                 Dim file As System.IO.FileInfo
                 file = My.Computer.FileSystem.GetFileInfo(modtemp)
@@ -657,22 +666,24 @@ Public Class Form1
 
     Private Sub AuxFixDelete()
         Try
-            Dim zippingx As New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
-            zippingx.BeginUpdate()
-            zippingx.Delete("aux.class")
-            zippingx.CommitUpdate()
-            zippingx.Close()
+            Using zippingx As New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
+                zippingx.BeginUpdate()
+                zippingx.Delete("aux.class")
+                zippingx.CommitUpdate()
+                zippingx.Close()
+            End Using
         Catch ex As Exception
 
         End Try
     End Sub
     Private Sub AuxFixAdd()
         Try
-            Dim zippingx As New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
-            zippingx.BeginUpdate()
-            zippingx.Add(auxpath, "aux.class")
-            zippingx.CommitUpdate()
-            zippingx.Close()
+            Using zippingx As New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
+                zippingx.BeginUpdate()
+                zippingx.Add(auxpath, "aux.class")
+                zippingx.CommitUpdate()
+                zippingx.Close()
+            End Using
         Catch ex As Exception
             MsgBox("Cannot add aux.class! Please make sure minecraft is closed the try installing again!!")
             If My.Computer.FileSystem.FileExists(auxpath) Then

@@ -77,6 +77,20 @@ Public Class InstallerTests
             Assert.Empty(Directory.GetFileSystemEntries(temp))
             Assert.Empty(Directory.GetFiles(Path.Combine(session.Drive, "C:", "Minecraft_Backup")))
         End Using
+        ' A version file without a forge file: the mod is installed without it.
+        Dim versionFile As String = InstallerSession.Site & "mods-132/SmartMoving1.3.2.txt"
+        Dim versions As String = File.ReadAllText(versionFile)
+        File.WriteAllText(versionFile, "v1 https://downloads.example/installer/ 2.0")
+        Try
+            Using session As New InstallerSession()
+                session.Open()
+                Install(session, DialogResult.No)
+                Dim jar As Dictionary(Of String, String) = Entries(Path.Combine(session.Minecraft, "bin", "minecraft.jar"))
+                Assert.Equal({"SmartMoving.class", "a.class", "aux.class"}, jar.Keys.OrderBy(Function(k) k, StringComparer.Ordinal))
+            End Using
+        Finally
+            File.WriteAllText(versionFile, versions)
+        End Try
     End Sub
 
     <Fact>
@@ -90,6 +104,18 @@ Public Class InstallerTests
             Assert.Contains("bin/minecraft.jar", backup.Keys)
             Assert.DoesNotContain("mods/SmartMoving.txt", backup.Keys)
             AssertInstalled(session)
+        End Using
+        ' No backup folder can be made: the error is shown, nothing is installed and the installer can be closed.
+        Using session As New InstallerSession()
+            Directory.Delete(Path.Combine(session.Drive, "C:"), True)
+            session.Open()
+            session.Answers("Backup Minecraft before installing?") = DialogResult.Yes
+            session.Form.Button1.PerformClick()
+            session.Pump(Function() session.Seen.Count = 3 AndAlso Not session.Form.Label2.Visible)
+            Assert.Equal("old aux class", Entries(Path.Combine(session.Minecraft, "bin", "minecraft.jar"))("aux.class"))
+            session.Form.Close()
+            Assert.True(session.Form.IsDisposed OrElse Not session.Form.Visible)
+            Assert.Equal(3, session.Seen.Count)
         End Using
     End Sub
 
