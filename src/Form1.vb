@@ -89,8 +89,8 @@ Public Class Form1
         Try
             If My.Computer.FileSystem.FileExists(Environment.CurrentDirectory + "\ICSharpCode.SharpZipLib.dll") = False Then
                 Dim filename As String = "ICSharpCode.SharpZipLib.dll"
-                Dim savepath As String = Environment.CurrentDirectory + "\ICSharpCode.SharpZipLib.dll"
-                ResourcesExtract.SaveToDisk(filename, savepath)
+                Dim dllPath As String = Environment.CurrentDirectory + "\ICSharpCode.SharpZipLib.dll"
+                ResourcesExtract.SaveToDisk(filename, dllPath)
                 Me.Refresh()
             End If
         Catch ex As Exception
@@ -106,13 +106,13 @@ Public Class Form1
         Try
             Dim mymsgbox As MsgBoxResult = MsgBox("Backup Minecraft before installing?", MsgBoxStyle.YesNo)
             If (mymsgbox = MsgBoxResult.Yes) Then
-                label2.Visible = True
+                Label2.Visible = True
                 Label2.Text = "Backing Up Minecraft.."
                 threadwork = True
                 Dim backupThread As New Thread(AddressOf backup)
                 backupThread.Start()
             ElseIf (mymsgbox = MsgBoxResult.No) Then
-                label2.Visible = True
+                Label2.Visible = True
                 Label2.Text = "Installing Mod.."
                 callInstaller()
             End If
@@ -218,7 +218,7 @@ Public Class Form1
                 AuxFixDelete()
                 If My.Computer.FileSystem.FileExists(jarPath) Then
                     zipa1 = New ICSharpCode.SharpZipLib.Zip.FastZip
-                    zipa1.ExtractZip(jarPath, savepath, "")
+                    zipa1.ExtractZip(jarPath, savePath, "")
                 Else
                     Exit Sub
                 End If
@@ -337,7 +337,7 @@ Public Class Form1
                 Me.Invoke(Sub() ProgressBar1.Value = 60)
                 Dim zipa4 As ICSharpCode.SharpZipLib.Zip.FastZip
                 zipa4 = New ICSharpCode.SharpZipLib.Zip.FastZip
-                zipa4.CreateZip(jarNewPath, savepath, True, "")
+                zipa4.CreateZip(jarNewPath, savePath, True, "")
                 Me.Invoke(Sub()
                               ProgressBar1.Value = 69
                               Label2.Text = "finishing.."
@@ -351,7 +351,7 @@ Public Class Form1
                               Label2.Text = "almost done.."
                           End Sub)
                 AuxFixAdd()
-                My.Computer.FileSystem.DeleteDirectory(savepath, Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
+                My.Computer.FileSystem.DeleteDirectory(savePath, Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
                 Me.Invoke(Sub()
                               ProgressBar1.Value = 89
                               Label2.Text = "removing temp files"
@@ -409,8 +409,8 @@ Public Class Form1
 
 
     Private Sub tempclear()
-        If My.Computer.FileSystem.DirectoryExists(savepath) Then
-            My.Computer.FileSystem.DeleteDirectory(savepath, Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
+        If My.Computer.FileSystem.DirectoryExists(savePath) Then
+            My.Computer.FileSystem.DeleteDirectory(savePath, Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
         End If
 
         If My.Computer.FileSystem.DirectoryExists(modPath) Then
