@@ -23,7 +23,7 @@ Public Class Form1
     Dim minecraftBackup As String = "C:\Minecraft_Backup"
     'END OF PATHS
     Dim threadwork As Boolean
-    Dim tempp() As String
+    Dim versionFields() As String
     Dim version_info As String
     Dim modVersion_Installed As String
     Dim modVersion_new As String
@@ -34,7 +34,7 @@ Public Class Form1
     Dim modtemp As String = appdata + "\brivanor\mod_temp\SmartMoving1.3.2.zip"
     Dim version As String = "v1"
     Dim msgboxname As String = modIs + " Mod Installed"
-    Dim mineccraftversion As String = " for Minecraft 1.3.2"
+    Dim minecraftversion As String = " for Minecraft 1.3.2"
     Dim backupname As String = "Before Installing " + modIs
     Private WithEvents _Downloader As WebFileDownloader
     Dim forgetouse As String = (appdata + "\brivanor\mod_prerequisites\")
@@ -138,7 +138,7 @@ Public Class Form1
         SyncLock "runner"
             Try
                 MsgBox("Depending on how many world saves you have and how big they are the backup might take a while. Please be Patient!")
-                Dim zipa3 As ICSharpCode.SharpZipLib.Zip.FastZip
+                Dim backupZip As ICSharpCode.SharpZipLib.Zip.FastZip
                 If Not Directory.Exists("C:\Minecraft_Backup\") Then
                     Directory.CreateDirectory("C:\Minecraft_Backup\")
                 End If
@@ -157,8 +157,8 @@ Public Class Form1
 
                 Dim backupfilename As String = ("C:\Minecraft_Backup\" & formatedname & " (" & backuptitle & ").zip")
                 Me.Invoke(Sub() Label2.Text = "compressing backup files")
-                zipa3 = New ICSharpCode.SharpZipLib.Zip.FastZip
-                zipa3.CreateZip(backupfilename, (minecraft1Path), True, "")
+                backupZip = New ICSharpCode.SharpZipLib.Zip.FastZip
+                backupZip.CreateZip(backupfilename, (minecraft1Path), True, "")
                 MsgBox("A backup of your Minecraft has been created." & vbCrLf & vbCrLf & "It can be found by going to C:\Minecraft_Backup")
                 Me.Invoke(Sub() callInstaller())
             Catch ex As Exception
@@ -211,14 +211,14 @@ Public Class Form1
                               ProgressBar1.Value = 10
                               Label2.Text = "extracting resources"
                           End Sub)
-                Dim zipa1 As ICSharpCode.SharpZipLib.Zip.FastZip
+                Dim jarZip As ICSharpCode.SharpZipLib.Zip.FastZip
 
 
                 'check zip
                 AuxFixDelete()
                 If My.Computer.FileSystem.FileExists(jarPath) Then
-                    zipa1 = New ICSharpCode.SharpZipLib.Zip.FastZip
-                    zipa1.ExtractZip(jarPath, savePath, "")
+                    jarZip = New ICSharpCode.SharpZipLib.Zip.FastZip
+                    jarZip.ExtractZip(jarPath, savePath, "")
                 Else
                     Exit Sub
                 End If
@@ -237,15 +237,15 @@ Public Class Form1
                           End Sub)
 
                 If My.Computer.FileSystem.FileExists(forgetouse + forgeversion) Then
-                    Dim zipa3 As ICSharpCode.SharpZipLib.Zip.FastZip
-                    zipa3 = New ICSharpCode.SharpZipLib.Zip.FastZip
-                    zipa3.ExtractZip(forgetouse + forgeversion, modPath, "")
+                    Dim forgeZip As ICSharpCode.SharpZipLib.Zip.FastZip
+                    forgeZip = New ICSharpCode.SharpZipLib.Zip.FastZip
+                    forgeZip.ExtractZip(forgetouse + forgeversion, modPath, "")
                 End If
 
                 If My.Computer.FileSystem.FileExists(modtemp) Then
-                    Dim zipa2 As ICSharpCode.SharpZipLib.Zip.FastZip
-                    zipa2 = New ICSharpCode.SharpZipLib.Zip.FastZip
-                    zipa2.ExtractZip(modtemp, modPath, "")
+                    Dim modZip As ICSharpCode.SharpZipLib.Zip.FastZip
+                    modZip = New ICSharpCode.SharpZipLib.Zip.FastZip
+                    modZip.ExtractZip(modtemp, modPath, "")
                 End If
                 ' Copy all files and subfolders in a directory to a new location (True)
                 If My.Computer.FileSystem.DirectoryExists(classPath) Then
@@ -335,9 +335,9 @@ Public Class Form1
                           End Sub)
 
                 Me.Invoke(Sub() ProgressBar1.Value = 60)
-                Dim zipa4 As ICSharpCode.SharpZipLib.Zip.FastZip
-                zipa4 = New ICSharpCode.SharpZipLib.Zip.FastZip
-                zipa4.CreateZip(jarNewPath, savePath, True, "")
+                Dim newJarZip As ICSharpCode.SharpZipLib.Zip.FastZip
+                newJarZip = New ICSharpCode.SharpZipLib.Zip.FastZip
+                newJarZip.CreateZip(jarNewPath, savePath, True, "")
                 Me.Invoke(Sub()
                               ProgressBar1.Value = 69
                               Label2.Text = "finishing.."
@@ -450,9 +450,9 @@ Public Class Form1
 
                 restoring1 = TextBox1.Text
 
-                Dim zipa11 As ICSharpCode.SharpZipLib.Zip.FastZip
-                zipa11 = New ICSharpCode.SharpZipLib.Zip.FastZip
-                zipa11.ExtractZip(restoring1, (minecraft1Path), "")
+                Dim backupZip As ICSharpCode.SharpZipLib.Zip.FastZip
+                backupZip = New ICSharpCode.SharpZipLib.Zip.FastZip
+                backupZip.ExtractZip(restoring1, (minecraft1Path), "")
                 Beep()
                 MsgBox("Your backup has been restored.")
                 TextBox1.Text = ""
@@ -487,7 +487,7 @@ Public Class Form1
         Catch ex As Exception
             Me.Invoke(Sub()
                           Timer1.Enabled = False
-                          Label4.Text = modIs + " " + mineccraftversion
+                          Label4.Text = modIs + " " + minecraftversion
                       End Sub)
             If My.Computer.FileSystem.FileExists(modtemp) Then
                 Dim file As System.IO.FileInfo
@@ -530,15 +530,15 @@ Public Class Form1
             If Not version_info = Nothing Then
                 Timer1.Enabled = False
 
-                tempp = version_info.Split(DirectCast(Nothing, String()), StringSplitOptions.RemoveEmptyEntries)
-                modVersion_new = tempp(2).Trim()
-                If tempp.Count > 3 Then
-                    forgeversion = tempp(3).Trim()
+                versionFields = version_info.Split(DirectCast(Nothing, String()), StringSplitOptions.RemoveEmptyEntries)
+                modVersion_new = versionFields(2).Trim()
+                If versionFields.Count > 3 Then
+                    forgeversion = versionFields(3).Trim()
 
                 End If
 
 
-                Label4.Text = modIs + " " + modVersion_new + mineccraftversion
+                Label4.Text = modIs + " " + modVersion_new + minecraftversion
                 If My.Computer.FileSystem.FileExists(modtemp) Then
                     Dim length_of_file As Long = My.Computer.FileSystem.GetFileInfo(modtemp).Length
                     If length_of_file <= 120 Then
@@ -561,10 +561,10 @@ Public Class Form1
                     End If
                 End If
 
-                If tempp(0) = "" Then
+                If versionFields(0) = "" Then
 
 
-                ElseIf tempp(0) = version Then
+                ElseIf versionFields(0) = version Then
 
 
                 Else
@@ -572,7 +572,7 @@ Public Class Form1
                     If (clickconfirm = MsgBoxResult.Yes) Then
                         Try
                             Dim installerPage As Uri = Nothing
-                            If Uri.TryCreate(tempp(1).Trim(), UriKind.Absolute, installerPage) AndAlso
+                            If Uri.TryCreate(versionFields(1).Trim(), UriKind.Absolute, installerPage) AndAlso
                                 (installerPage.Scheme = Uri.UriSchemeHttp OrElse installerPage.Scheme = Uri.UriSchemeHttps) Then
                                 Process.Start(installerPage.AbsoluteUri)
                             End If
@@ -666,11 +666,11 @@ Public Class Form1
 
     Private Sub AuxFixDelete()
         Try
-            Using zippingx As New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
-                zippingx.BeginUpdate()
-                zippingx.Delete("aux.class")
-                zippingx.CommitUpdate()
-                zippingx.Close()
+            Using jarFile As New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
+                jarFile.BeginUpdate()
+                jarFile.Delete("aux.class")
+                jarFile.CommitUpdate()
+                jarFile.Close()
             End Using
         Catch ex As Exception
 
@@ -678,11 +678,11 @@ Public Class Form1
     End Sub
     Private Sub AuxFixAdd()
         Try
-            Using zippingx As New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
-                zippingx.BeginUpdate()
-                zippingx.Add(auxpath, "aux.class")
-                zippingx.CommitUpdate()
-                zippingx.Close()
+            Using jarFile As New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
+                jarFile.BeginUpdate()
+                jarFile.Add(auxpath, "aux.class")
+                jarFile.CommitUpdate()
+                jarFile.Close()
             End Using
         Catch ex As Exception
             MsgBox("Cannot add aux.class! Please make sure minecraft is closed the try installing again!!")
