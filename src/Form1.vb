@@ -149,13 +149,12 @@ Public Class Form1
                 Dim formatedname As String
                 formatedname = formatteddate & "@" & formattedtime
 
-                Dim backuptitle As String = backupname
                 Me.Invoke(Sub() Label2.Text = "removing tga files")
                 If Dir(appdata & "\.minecraft\screenshots\*.tga") <> "" Then
                     Kill(appdata & "\.minecraft\screenshots\*.tga")
                 End If
 
-                Dim backupfilename As String = ("C:\Minecraft_Backup\" & formatedname & " (" & backuptitle & ").zip")
+                Dim backupfilename As String = ("C:\Minecraft_Backup\" & formatedname & " (" & backupname & ").zip")
                 Me.Invoke(Sub() Label2.Text = "compressing backup files")
                 backupZip = New ICSharpCode.SharpZipLib.Zip.FastZip
                 backupZip.CreateZip(backupfilename, (minecraft1Path), True, "")
@@ -289,7 +288,6 @@ Public Class Form1
                               ProgressBar1.Value = 37
                               Label2.Text = "adding resources"
                           End Sub)
-                'third part
                 '' Copy all files and subfolders in a directory to a new location (True)
                 If My.Computer.FileSystem.DirectoryExists(resPath) Then
 
@@ -425,9 +423,6 @@ Public Class Form1
     End Sub
     Private Sub Button2_Click(sender As System.Object, e As System.EventArgs) Handles Button2.Click
         Try
-            Dim temperized1 As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
-            Dim cft As String = (temperized1 + "\.minecraft")
-            Dim restoring1 As String = ""
             Dim askme As MsgBoxResult
             askme = MsgBox("Are you sure you wish to restore to earlier backup?", MsgBoxStyle.YesNo)
             If (askme = MsgBoxResult.Yes) Then
@@ -448,11 +443,9 @@ Public Class Form1
                 Label3.Refresh()
                 Label3.Text = "Please Wait... Restoring"
 
-                restoring1 = TextBox1.Text
-
                 Dim backupZip As ICSharpCode.SharpZipLib.Zip.FastZip
                 backupZip = New ICSharpCode.SharpZipLib.Zip.FastZip
-                backupZip.ExtractZip(restoring1, (minecraft1Path), "")
+                backupZip.ExtractZip(TextBox1.Text, (minecraft1Path), "")
                 Beep()
                 MsgBox("Your backup has been restored.")
                 TextBox1.Text = ""
@@ -472,8 +465,8 @@ Public Class Form1
     End Sub
 
     Private Sub Label5_Click(sender As System.Object, e As System.EventArgs) Handles Label5.Click
-        If My.Computer.FileSystem.DirectoryExists("C:\Minecraft_Backup") Then
-            Process.Start("C:\Minecraft_Backup")
+        If My.Computer.FileSystem.DirectoryExists(minecraftBackup) Then
+            Process.Start(minecraftBackup)
         End If
     End Sub
 
